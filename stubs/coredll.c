@@ -1,0 +1,83 @@
+/*
+ * Stand-in for the host device: the calls that the program makes into Windows CE's coredll.dll
+ * and that MMCore makes into kernel32.dll, built as libcoredll.so for Mono (see the dllmaps in
+ * the assemblies' config files). It is not the device: PlaySound logs what it would play.
+ */
+#include <stdint.h>
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+
+#define SND_MEMORY 0x4
+#define SND_FILENAME 0x20000
+
+/* A copy of a device path with its backslashes read as slashes. */
+static char *unix_path(const char *path)
+{
+    char *copy = strdup(path), *p;
+    for (p = copy; *p; p++)
+        if (*p == '\\')
+            *p = '/';
+    return copy;
+}
+
+static uint32_t le32(const unsigned char *p) { return p[0] | p[1] << 8 | p[2] << 16 | (uint32_t)p[3] << 24; }
+static uint16_t le16(const unsigned char *p) { return p[0] | p[1] << 8; }
+
+/* Reads a RIFF/WAVE image; on success writes one line naming it and its format to the log. */
+static int play_wave(const char *name, const unsigned char *wave, size_t size)
+{
+    const unsigned char *fmt = NULL, *data = NULL, *p;
+    FILE *log;
+    const char *logName = getenv("COREDLL_LOG");
+
+    if (size < 12 || memcmp(wave, "RIFF", 4) || memcmp(wave + 8, "WAVE", 4))
+        return 0;
+    if (le32(wave + 4) + 8 < size)
+        size = le32(wave + 4) + 8;
+    for (p = wave + 12; p + 8 <= wave + size; p += 8 + ((le32(p + 4) + 1) & ~1u)) {
+        if (!memcmp(p, "fmt ", 4) && le32(p + 4) >= 16 && p + 24 <= wave + size)
+            fmt = p + 8;
+        else if (!memcmp(p, "data", 4))
+            data = p;
+    }
+    if (!fmt || !data)
+        return 0;
+    log = logName ? fopen(logName, "a") : stderr;
+    if (!log)
+        return 0;
+    fprintf(log, "PlaySound %s: %u Hz, %u channels, %u bits, %u data bytes\n", name,
+            le32(fmt + 4), le16(fmt + 2), le16(fmt + 14), le32(data + 4));
+    if (log != stderr)
+        fclose(log);
+    return 1;
+}
+
+int PlaySound(const char *sound, void *hMod, int flags)
+{
+    char *path;
+    FILE *file;
+    unsigned char *wave = NULL;
+    long size;
+    int played = 0;
+
+    (void)hMod;
+    if (!sound)
+        return 0;
+    if (flags & SND_MEMORY)
+        return play_wave("memory", (const unsigned char *)sound, 8 + le32((const unsigned char *)sound + 4));
+    if (!(flags & SND_FILENAME))
+        return 0;
+    path = unix_path(sound);
+    file = fopen(path, "rb");
+    if (file && fseek(file, 0, SEEK_END) == 0 && (size = ftell(file)) > 0 && (wave = malloc(size))) {
+        rewind(file);
+        if (fread(wave, 1, size, file) == (size_t)size)
+            played = play_wave(path, wave, size);
+    }
+    if (file)
+        fclose(file);
+    free(wave);
+    free(path);
+    return played;
+}
