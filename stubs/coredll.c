@@ -3,10 +3,20 @@
  * and that MMCore makes into kernel32.dll, built as libcoredll.so for Mono (see the dllmaps in
  * the assemblies' config files). It is not the device: PlaySound logs what it would play.
  */
+#include <pthread.h>
+#include <spawn.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <sys/wait.h>
+
+extern char **environ;
+
+typedef struct {
+    intptr_t hProcess, hThread;
+    int32_t dwProcessId, dwThreadId;
+} PROCESS_INFORMATION;
 
 #define SND_MEMORY 0x4
 #define SND_FILENAME 0x20000
@@ -80,4 +90,36 @@ int PlaySound(const char *sound, void *hMod, int flags)
     free(wave);
     free(path);
     return played;
+}
+
+static void *reap(void *pid)
+{
+    waitpid((pid_t)(intptr_t)pid, NULL, 0);
+    return NULL;
+}
+
+/* Starts imageName with cmdLine split on spaces as its arguments, and does not wait for it. */
+int CreateProcess(const char *imageName, const char *cmdLine, void *processAttributes,
+                  void *threadAttributes, int inheritHandles, int creationFlags, void *environment,
+                  void *currentDir, void *startupInfo, PROCESS_INFORMATION *pi)
+{
+    char *path = unix_path(imageName), *line = strdup(cmdLine ? cmdLine : ""), *argv[64], *arg;
+    int argc = 1, failed;
+    pid_t pid;
+    pthread_t reaper;
+
+    argv[0] = path;
+    for (arg = strtok(line, " "); arg && argc < 63; arg = strtok(NULL, " "))
+        argv[argc++] = arg;
+    argv[argc] = NULL;
+    failed = posix_spawn(&pid, path, NULL, NULL, argv, environ);
+    free(line);
+    free(path);
+    if (failed)
+        return 0;
+    if (pthread_create(&reaper, NULL, reap, (void *)(intptr_t)pid) == 0)
+        pthread_detach(reaper);
+    if (pi)
+        pi->hProcess = pi->dwProcessId = pid;
+    return 1;
 }

@@ -43,6 +43,7 @@ End Class
 ''' Field order matches the native PROCESS_INFORMATION layout that CreateProcess fills in, so fields
 ''' must not be reordered.
 ''' </summary>
+<Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential)>
 Public Class ProcessInfo
         Public hProcess              As IntPtr
         Public hThread               As IntPtr
