@@ -10,6 +10,8 @@
 #include <stdlib.h>
 #include <string.h>
 #include <sys/wait.h>
+#include <X11/Xlib.h>
+#include <X11/Xutil.h>
 
 extern char **environ;
 
@@ -122,4 +124,80 @@ int CreateProcess(const char *imageName, const char *cmdLine, void *processAttri
     if (pi)
         pi->hProcess = pi->dwProcessId = pid;
     return 1;
+}
+
+/* The first window below parent named windowName, of class className where it is not NULL. */
+static Window find_window(Display *display, Window parent, const char *className, const char *windowName)
+{
+    Window root, up, *children, found = 0;
+    unsigned int count, i;
+    char *name;
+    XClassHint hint;
+
+    if (!XQueryTree(display, parent, &root, &up, &children, &count))
+        return 0;
+    for (i = 0; i < count && !found; i++) {
+        if (XFetchName(display, children[i], &name)) {
+            if (!strcmp(name, windowName))
+                found = children[i];
+            XFree(name);
+        }
+        if (found && className) {
+            if (!XGetClassHint(display, children[i], &hint) || strcmp(hint.res_class, className))
+                found = 0;
+            else {
+                XFree(hint.res_name);
+                XFree(hint.res_class);
+            }
+        }
+        if (!found)
+            found = find_window(display, children[i], className, windowName);
+    }
+    if (children)
+        XFree(children);
+    return found;
+}
+
+int FindWindowW(const char *className, const char *windowName)
+{
+    Display *display = XOpenDisplay(NULL);
+    Window found;
+
+    if (!display)
+        return 0;
+    found = windowName ? find_window(display, DefaultRootWindow(display), className, windowName) : 0;
+    XCloseDisplay(display);
+    return (int)found;
+}
+
+static int x_error;
+
+static int note_x_error(Display *display, XErrorEvent *error)
+{
+    x_error = 1;
+    return 0;
+}
+
+/* Raises the window and gives it the input focus; an unknown window only gives FALSE. */
+int SetForegroundWindow(int hwnd)
+{
+    Display *display = XOpenDisplay(NULL);
+    XWindowAttributes attributes;
+    int (*previous)(Display *, XErrorEvent *);
+
+    if (!display)
+        return 0;
+    XSync(display, False);
+    previous = XSetErrorHandler(note_x_error);
+    x_error = 0;
+    if (XGetWindowAttributes(display, hwnd, &attributes)) {
+        XRaiseWindow(display, hwnd);
+        if (attributes.map_state == IsViewable)
+            XSetInputFocus(display, hwnd, RevertToParent, CurrentTime);
+        XSync(display, False);
+    } else
+        x_error = 1;
+    XSetErrorHandler(previous);
+    XCloseDisplay(display);
+    return !x_error;
 }

@@ -22,4 +22,17 @@ Public Class MainWindowTests
         Assert.True(visible)
     End Sub
 
+    <Fact>
+    Public Sub FindsTheMainWindowByTitleAndBringsItToTheFront()
+        Using form As New Form1()
+            form.Show()
+            Application.DoEvents()
+            Dim hwnd As Integer = Module1.FindWindowW(Nothing, "MeterMinder")
+            Assert.NotEqual(0, hwnd)
+            Assert.True(Module1.SetForegroundWindow(hwnd))
+            Assert.Equal(0, Module1.FindWindowW(Nothing, "No such window"))
+            Assert.False(Module1.SetForegroundWindow(-1))
+        End Using
+    End Sub
+
 End Class
