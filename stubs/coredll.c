@@ -3,6 +3,7 @@
  * and that MMCore makes into kernel32.dll, built as libcoredll.so for Mono (see the dllmaps in
  * the assemblies' config files). It is not the device: PlaySound logs what it would play.
  */
+#include <errno.h>
 #include <pthread.h>
 #include <spawn.h>
 #include <stdint.h>
@@ -10,6 +11,8 @@
 #include <stdlib.h>
 #include <string.h>
 #include <sys/wait.h>
+#include <time.h>
+#include <unistd.h>
 #include <X11/Xlib.h>
 #include <X11/Xutil.h>
 
@@ -200,4 +203,65 @@ int SetForegroundWindow(int hwnd)
     XSetErrorHandler(previous);
     XCloseDisplay(display);
     return !x_error;
+}
+
+/* A SYSTEMTIME: year, month, day of week, day, hour, minute, second, milliseconds. */
+enum { YEAR, MONTH, DAY_OF_WEEK, DAY, HOUR, MINUTE, SECOND, MILLISECONDS };
+
+/* Days from 0000-03-01 to 1601-01-01 in the proleptic Gregorian calendar. */
+#define DAYS_TO_1601 584694
+
+/* Days from 1601-01-01 to the SYSTEMTIME's date, or -1 when one of its fields is out of range. */
+static int64_t days_since_1601(const uint16_t *st)
+{
+    static const int month_days[] = {31, 28, 31, 30, 31, 30, 31, 31, 30, 31, 30, 31};
+    int64_t year = st[YEAR], month = st[MONTH];
+    int leap = year % 4 == 0 && (year % 100 != 0 || year % 400 == 0);
+
+    if (year < 1601 || year > 30827 || month < 1 || month > 12 || st[DAY] < 1 ||
+        st[DAY] > month_days[month - 1] + (month == 2 && leap) || st[HOUR] > 23 || st[MINUTE] > 59 ||
+        st[SECOND] > 59 || st[MILLISECONDS] > 999)
+        return -1;
+    /* Count from March, so that the leap day ends the year. */
+    if (month <= 2) {
+        year--;
+        month += 12;
+    }
+    return year * 365 + year / 4 - year / 100 + year / 400 + (153 * (month - 3) + 2) / 5 + st[DAY] - 1 -
+           DAYS_TO_1601;
+}
+
+int SystemTimeToFileTime(const uint16_t *systemTime, int64_t *fileTime)
+{
+    int64_t days = days_since_1601(systemTime);
+
+    if (days < 0)
+        return 0;
+    *fileTime = ((((days * 24 + systemTime[HOUR]) * 60 + systemTime[MINUTE]) * 60 + systemTime[SECOND]) * 1000 +
+                 systemTime[MILLISECONDS]) * 10000;
+    return 1;
+}
+
+int FileTimeToSystemTime(const int64_t *fileTime, uint16_t *systemTime)
+{
+    int64_t ms, days, era, dayOfEra, yearOfEra, dayOfYear, monthFromMarch;
+
+    if (*fileTime < 0)
+        return 0;
+    ms = *fileTime / 10000 % 86400000;
+    days = *fileTime / 10000 / 86400000;
+    systemTime[DAY_OF_WEEK] = (days + 1) % 7; /* 1601-01-01 was a Monday */
+    era = (days + DAYS_TO_1601) / 146097;
+    dayOfEra = (days + DAYS_TO_1601) % 146097;
+    yearOfEra = (dayOfEra - dayOfEra / 1460 + dayOfEra / 36524 - dayOfEra / 146096) / 365;
+    dayOfYear = dayOfEra - (365 * yearOfEra + yearOfEra / 4 - yearOfEra / 100);
+    monthFromMarch = (5 * dayOfYear + 2) / 153;
+    systemTime[DAY] = dayOfYear - (153 * monthFromMarch + 2) / 5 + 1;
+    systemTime[MONTH] = monthFromMarch < 10 ? monthFromMarch + 3 : monthFromMarch - 9;
+    systemTime[YEAR] = era * 400 + yearOfEra + (systemTime[MONTH] <= 2);
+    systemTime[HOUR] = ms / 3600000;
+    systemTime[MINUTE] = ms / 60000 % 60;
+    systemTime[SECOND] = ms / 1000 % 60;
+    systemTime[MILLISECONDS] = ms % 1000;
+    return 1;
 }
