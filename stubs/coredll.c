@@ -265,3 +265,39 @@ int FileTimeToSystemTime(const int64_t *fileTime, uint16_t *systemTime)
     systemTime[MILLISECONDS] = ms % 1000;
     return 1;
 }
+
+/* Starts appName, with no arguments, at the local time that the SYSTEMTIME holds. */
+int CeRunAppAtTime(const char *appName, const uint16_t *time)
+{
+    struct tm local = {0};
+    struct timespec at = {0, 0};
+    char *path;
+    pid_t pid;
+
+    if (!appName || !time || days_since_1601(time) < 0)
+        return 0;
+    local.tm_year = time[YEAR] - 1900;
+    local.tm_mon = time[MONTH] - 1;
+    local.tm_mday = time[DAY];
+    local.tm_hour = time[HOUR];
+    local.tm_min = time[MINUTE];
+    local.tm_sec = time[SECOND];
+    local.tm_isdst = -1;
+    at.tv_sec = mktime(&local);
+    path = unix_path(appName);
+    /* The child leaves at once; its own child, detached from the caller, waits for the time. */
+    pid = fork();
+    if (pid == 0) {
+        if (fork() == 0) {
+            setsid();
+            while (clock_nanosleep(CLOCK_REALTIME, TIMER_ABSTIME, &at, NULL) == EINTR)
+                ;
+            execl(path, path, (char *)NULL);
+        }
+        _exit(0);
+    }
+    free(path);
+    if (pid > 0)
+        waitpid(pid, NULL, 0);
+    return pid > 0;
+}
