@@ -146,12 +146,11 @@ static Window find_window(Display *display, Window parent, const char *className
             XFree(name);
         }
         if (found && className) {
+            hint.res_name = hint.res_class = NULL;
             if (!XGetClassHint(display, children[i], &hint) || strcmp(hint.res_class, className))
                 found = 0;
-            else {
-                XFree(hint.res_name);
-                XFree(hint.res_class);
-            }
+            XFree(hint.res_name);
+            XFree(hint.res_class);
         }
         if (!found)
             found = find_window(display, children[i], className, windowName);

@@ -1,5 +1,3 @@
-Imports MeterMinderPPC
-
 Public Class MainWindowTests
 
     <Fact>
