@@ -175,13 +175,12 @@ namespace MMCore
             }
 
             /// <summary>
-            /// Always calls the kernel32 entry point, whatever the platform; FileTimeToSystemTime
-            /// picks the library at run time instead.
+            /// Goes through FileTimeToSystemTime, which picks the library at run time.
             /// </summary>
             public static implicit operator SYSTEMTIME(Int64 FileTime)
             {
                 byte[] b = new byte[16];
-                FileTimeToSystemTimePC(ref FileTime, b);
+                b = new SYSTEMTIME().FileTimeToSystemTime(FileTime);
                 SYSTEMTIME s = new SYSTEMTIME(b);
                 return s;
             }
@@ -191,7 +190,7 @@ namespace MMCore
                 byte[] b = new byte[16];
                 b = st.ToByteArray();
                 Int64 fileTime = 0;
-                SystemTimeToFileTimePC(b, ref fileTime);
+                fileTime = st.SystemTimeToFileTime(st);
                 return fileTime;
             }
 
@@ -218,20 +217,23 @@ namespace MMCore
 
             /// <summary>
             /// A file time counts 100-nanosecond intervals since 1601 UTC. The day-of-week field
-            /// plays no part in the conversion, which is why the constructors can leave it 0.
+            /// plays no part in the conversion, which is why the constructors can leave it 0. A field
+            /// out of range throws ArgumentOutOfRangeException.
             /// </summary>
             public Int64 SystemTimeToFileTime(SYSTEMTIME SystemTime)
             {
                 Int64 ft = 0;
+                int ok;
                 System.PlatformID platformID = Environment.OSVersion.Platform;
                 if (platformID == PlatformID.WinCE)
                 {
-                    SystemTimeToFileTimeCE(SystemTime.flatStruct, ref ft);
+                    ok = SystemTimeToFileTimeCE(SystemTime.flatStruct, ref ft);
                 }
                 else
                 {
-                    SystemTimeToFileTimePC(SystemTime.flatStruct, ref ft);
+                    ok = SystemTimeToFileTimePC(SystemTime.flatStruct, ref ft);
                 }
+                if (ok == 0) throw new ArgumentOutOfRangeException("SystemTime");
                 return ft;
             }
 

@@ -41,10 +41,11 @@ namespace MMCore.Tests
         [Fact]
         public void InvalidTimesAreRefused()
         {
-            Assert.Equal(0, (long)new SYSTEMTIME(2000, 13, 1, 0, 0, 0));
-            Assert.Equal(0, (long)new SYSTEMTIME(1900, 2, 29, 0, 0, 0));
-            Assert.Equal(0, (long)new SYSTEMTIME(2000, 1, 1, 24, 0, 0));
-            Assert.Equal(0, (long)new SYSTEMTIME(1600, 12, 31, 23, 59, 59));
+            Assert.Throws<ArgumentOutOfRangeException>(() => (long)new SYSTEMTIME(2000, 13, 1, 0, 0, 0));
+            Assert.Throws<ArgumentOutOfRangeException>(() => (long)new SYSTEMTIME(1900, 2, 29, 0, 0, 0));
+            Assert.Throws<ArgumentOutOfRangeException>(() => (long)new SYSTEMTIME(2000, 1, 1, 24, 0, 0));
+            SYSTEMTIME early = new SYSTEMTIME(1600, 12, 31, 23, 59, 59);
+            Assert.Throws<ArgumentOutOfRangeException>(() => early.SystemTimeToFileTime(early));
             Assert.Equal(new byte[16], new SYSTEMTIME().FileTimeToSystemTime(-1).ToByteArray());
             Assert.Throws<ArgumentOutOfRangeException>(() => new SYSTEMTIME().ToDateTime());
         }
