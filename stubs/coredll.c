@@ -273,8 +273,10 @@ int CeRunAppAtTime(const char *appName, const uint16_t *time)
     char *path;
     pid_t pid;
 
-    if (!appName || !time || days_since_1601(time) < 0)
+    if (!appName || !time || days_since_1601(time) < 0) {
+        errno = 87; /* the device's ERROR_INVALID_PARAMETER, which Mono reads back as the last error */
         return 0;
+    }
     local.tm_year = time[YEAR] - 1900;
     local.tm_mon = time[MONTH] - 1;
     local.tm_mday = time[DAY];

@@ -63,6 +63,7 @@ namespace MMCore
             // The native call returns nonzero on success, and Convert.ToBoolean maps any nonzero
             // value to true.
             bool b = Convert.ToBoolean(CeRunAppAtTime(AppToRun, st.ToByteArray()));
+            if (!b) throw new System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error());
         }
 
         #endregion
