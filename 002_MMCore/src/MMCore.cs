@@ -180,19 +180,12 @@ namespace MMCore
             /// </summary>
             public static implicit operator SYSTEMTIME(Int64 FileTime)
             {
-                byte[] b = new byte[16];
-                b = new SYSTEMTIME().FileTimeToSystemTime(FileTime);
-                SYSTEMTIME s = new SYSTEMTIME(b);
-                return s;
+                return new SYSTEMTIME().FileTimeToSystemTime(FileTime);
             }
 
             public static implicit operator Int64(SYSTEMTIME st)
             {
-                byte[] b = new byte[16];
-                b = st.ToByteArray();
-                Int64 fileTime = 0;
-                fileTime = st.SystemTimeToFileTime(st);
-                return fileTime;
+                return st.SystemTimeToFileTime(st);
             }
 
             /// <summary>
