@@ -24,16 +24,16 @@ Public Class SoundClass
 
     Public Sub New(ByVal stream As IO.Stream)
         ReDim m_soundbytes(CInt(stream.Length))
-        stream.Read(m_soundbytes, 0, CInt(Fix(stream.Length)))
+        stream.Read(m_soundbytes, 0, CInt(stream.Length))
     End Sub
 
     Public Sub Play()
         ' The stream constructor leaves m_filename as Nothing, so playback then uses the in-memory
         ' bytes.
         If Not m_filename Is Nothing Then
-            WCE_PlaySound(m_filename & Chr(0), Nothing, CInt(Fix(SND_FILENAME Or SND_ASYNC)))
+            WCE_PlaySound(m_filename & Chr(0), Nothing, SND_FILENAME Or SND_ASYNC)
         Else
-            WCE_PlaySoundBytes(m_soundbytes, Nothing, CInt(Fix(SND_ASYNC Or SND_MEMORY)))
+            WCE_PlaySoundBytes(m_soundbytes, Nothing, SND_ASYNC Or SND_MEMORY)
         End If
     End Sub
 
@@ -52,9 +52,9 @@ Public Class ProcessInfo
 
 End Class
 Module Module1
-    Public Declare Function SetForegroundWindow Lib "coredll.dll" Alias "SetForegroundWindow" (ByVal hwnd As Integer) As Boolean
-    Public Declare Function FindWindowW Lib "coredll.dll" Alias "FindWindowW" (ByVal className() As Char, ByVal WindowsName As String) As Integer
-    Public Declare Function CreateProcess Lib "CoreDll.dll" Alias "CreateProcess" (ByVal imageName As String, ByVal cmdLine As String, ByVal lpProcessAttributes As IntPtr, ByVal lpThreadAttributes As IntPtr, ByVal boolInheritHandles As Integer, ByVal dwCreationFlags As Integer, ByVal lpEnvironment As IntPtr, ByVal lpszCurrentDir As IntPtr, ByVal si() As Byte, ByVal pi As ProcessInfo) As Integer
+    Public Declare Function SetForegroundWindow Lib "coredll.dll" (ByVal hwnd As Integer) As Boolean
+    Public Declare Function FindWindowW Lib "coredll.dll" (ByVal className() As Char, ByVal WindowsName As String) As Integer
+    Public Declare Function CreateProcess Lib "CoreDll.dll" (ByVal imageName As String, ByVal cmdLine As String, ByVal lpProcessAttributes As IntPtr, ByVal lpThreadAttributes As IntPtr, ByVal boolInheritHandles As Integer, ByVal dwCreationFlags As Integer, ByVal lpEnvironment As IntPtr, ByVal lpszCurrentDir As IntPtr, ByVal si() As Byte, ByVal pi As ProcessInfo) As Integer
 
     Sub Main()
         Application.Run(New Form1)
@@ -75,10 +75,10 @@ Module Module1
         0, 0, IntPtr.Zero, IntPtr.Zero, si, pi)
 
         If 0 = rv Then
-            Return (False)
+            Return False
         End If
 
-        Return (True)
+        Return True
     End Function
 
 End Module
