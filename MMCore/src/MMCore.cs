@@ -131,7 +131,7 @@ namespace MMCore
             public SYSTEMTIME(byte[] bytes, int offset)
             {
                 Buffer.BlockCopy(bytes, // my source array
-                    offset, // copy starting from byte 0 of the source array
+                    offset, // copy starting from byte offset of the source array
                     flatStruct, // my dest array
                     0, // copy all source bytes to start at zero in the dest array
                     flatStruct.Length // copies this many bytes
@@ -195,9 +195,7 @@ namespace MMCore
             public SYSTEMTIME FileTimeToSystemTime(long FileTime)
             {
                 SYSTEMTIME st = new SYSTEMTIME();
-                System.PlatformID platformID = Environment.OSVersion.Platform;
-                
-                if (platformID == PlatformID.WinCE)
+                if (Environment.OSVersion.Platform == PlatformID.WinCE)
                 {
                     FileTimeToSystemTimeCE(ref FileTime, st.flatStruct);
                 }
@@ -218,8 +216,7 @@ namespace MMCore
             {
                 Int64 ft = 0;
                 int ok;
-                System.PlatformID platformID = Environment.OSVersion.Platform;
-                if (platformID == PlatformID.WinCE)
+                if (Environment.OSVersion.Platform == PlatformID.WinCE)
                 {
                     ok = SystemTimeToFileTimeCE(SystemTime.flatStruct, ref ft);
                 }
@@ -248,7 +245,7 @@ namespace MMCore
             /// </summary>
             public DateTime ToDateTime()
             {
-                return new DateTime((int)wYear, (int)wMonth, (int)wDay, (int)wHour, (int)wMinute, (int)wSecond, (int)wMilliseconds);
+                return new DateTime(wYear, wMonth, wDay, wHour, wMinute, wSecond, wMilliseconds);
             }
 
 
